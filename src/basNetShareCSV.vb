@@ -140,7 +140,12 @@ Module basNetShareCSV
 
         Catch ex As Exception
             strErrMsg = "ERROR : : NetShareCSV : " & ex.Message
-            srtWrite.WriteLine(strErrMsg)
+            ' A file that could not be created leaves no open writer, so the line goes to the console.
+            If srtWrite Is Nothing OrElse srtWrite.BaseStream Is Nothing Then
+                Console.WriteLine(strErrMsg)
+            Else
+                srtWrite.WriteLine(strErrMsg)
+            End If
 
         End Try
         Console.WriteLine("End..." & Now.ToString("yyyy/MM/dd HH:mm:ss"))

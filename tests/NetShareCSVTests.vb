@@ -50,6 +50,13 @@ Public Class NetShareCSVTests
         RunProgram("", Path.Combine(strAppPath, "no_such_smb.conf"))
         Assert.Equal({"共有フォルダの取得に失敗しました."}, ReadOutput("ShareInfo", "ShareFolder.csv"))
         Assert.Single(ReadOutput("ShareInfo", "AccessRules.csv"))
+
+        ' A folder standing where the file must go: the error is printed and the run still ends.
+        Dim strBlocked As String = Directory.CreateDirectory(Path.Combine(strAppPath, Environment.MachineName & "_blocked_ShareFolder.csv")).FullName
+        strOut = RunProgram("file:blocked", strConf)
+        Directory.Delete(strBlocked)
+        Assert.Contains("ERROR : : NetShareCSV : ", strOut)
+        Assert.Contains("End...", strOut)
     End Sub
 
     <Fact>
@@ -64,6 +71,14 @@ Public Class NetShareCSVTests
         Assert.Equal(3, strLines.Length)
         Assert.Equal("ERROR : : FODER : " & strFolder, strLines(1))
         Assert.StartsWith("ERROR : : NetShareCSV : ", strLines(2))
+
+        ' The first file is written and closed before the second can't be created.
+        Dim strBlocked As String = Directory.CreateDirectory(Path.Combine(strAppPath, Environment.MachineName & "_ShareInfo_AccessRules.csv")).FullName
+        Dim strOut As String = RunProgram("", strConf)
+        Directory.Delete(strBlocked)
+        Assert.Contains("ERROR : : NetShareCSV : ", strOut)
+        Assert.Contains("End...", strOut)
+        Assert.Equal(4, ReadOutput("ShareInfo", "ShareFolder.csv").Length)
     End Sub
 
     <Fact>
