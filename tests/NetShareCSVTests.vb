@@ -31,9 +31,14 @@ Public Class NetShareCSVTests
         Return strConf
     End Function
 
+    ' The path of one of the two files that the program writes beside itself.
+    Private Function OutputPath(strBase As String, strSuffix As String) As String
+        Return Path.Combine(strAppPath, Environment.MachineName & "_" & strBase & "_" & strSuffix)
+    End Function
+
     ' Reads one of the two files and deletes it, so that the next run must write it again.
     Private Function ReadOutput(strBase As String, strSuffix As String) As String()
-        Dim strFile As String = Path.Combine(strAppPath, Environment.MachineName & "_" & strBase & "_" & strSuffix)
+        Dim strFile As String = OutputPath(strBase, strSuffix)
         Dim strLines As String() = File.ReadAllLines(strFile, encSJIS)
         File.Delete(strFile)
         Return strLines
@@ -52,7 +57,7 @@ Public Class NetShareCSVTests
         Assert.Single(ReadOutput("ShareInfo", "AccessRules.csv"))
 
         ' A folder standing where the file must go: the error is printed and the run still ends.
-        Dim strBlocked As String = Directory.CreateDirectory(Path.Combine(strAppPath, Environment.MachineName & "_blocked_ShareFolder.csv")).FullName
+        Dim strBlocked As String = Directory.CreateDirectory(OutputPath("blocked", "ShareFolder.csv")).FullName
         strOut = RunProgram("file:blocked", strConf)
         Directory.Delete(strBlocked)
         Assert.Contains("ERROR : : NetShareCSV : ", strOut)
@@ -73,7 +78,7 @@ Public Class NetShareCSVTests
         Assert.StartsWith("ERROR : : NetShareCSV : ", strLines(2))
 
         ' The first file is written and closed before the second can't be created.
-        Dim strBlocked As String = Directory.CreateDirectory(Path.Combine(strAppPath, Environment.MachineName & "_ShareInfo_AccessRules.csv")).FullName
+        Dim strBlocked As String = Directory.CreateDirectory(OutputPath("ShareInfo", "AccessRules.csv")).FullName
         Dim strOut As String = RunProgram("", strConf)
         Directory.Delete(strBlocked)
         Assert.Contains("ERROR : : NetShareCSV : ", strOut)
