@@ -9,7 +9,6 @@ Module basNetShareCSV
         ' **     Main()
         ' **
         Dim strArgs As String()
-        Dim strModuleTitle As String = IO.Path.GetFileName(System.Reflection.Assembly.GetExecutingAssembly().Location)
 
         Dim strCommand As String = ""
         ' Shares are read before the arguments. An empty result from a failed WMI query makes the
@@ -26,7 +25,6 @@ Module basNetShareCSV
         Dim strShareName As String = ""
         Dim strShareFolder As String = ""
         Dim strAccessRules As String = ""
-        Dim intRet As Integer = 0
         Dim strLine As String = ""
         Dim srtWrite As StreamWriter = Nothing
 
