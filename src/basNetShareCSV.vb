@@ -18,8 +18,8 @@ Module basNetShareCSV
         Dim strAppPath As String = basFile.pGetAppPath()
 
         Dim strBaseFILE As String = "ShareInfo"
-        Dim strShareFolder1 As String = "ShareFolder.csv"
-        Dim strAccessRules1 As String = "AccessRules.csv"
+        Dim strShareFolderFile As String = "ShareFolder.csv"
+        Dim strAccessRulesFile As String = "AccessRules.csv"
         Dim strShareSave As String = ""
 
         Dim strShareName As String = ""
@@ -49,7 +49,7 @@ Module basNetShareCSV
             ' The name is computer name, base name and suffix, such as
             ' PC01_ShareInfo_ShareFolder.csv. The content is tab-separated despite the .csv
             ' suffix.
-            strShareSave = basFile.pAdd_PathFileNet(strAppPath, basComm.pGetComputerName() & "_" & strBaseFILE & "_" & strShareFolder1)
+            strShareSave = basFile.pAdd_PathFileNet(strAppPath, basComm.pGetComputerName() & "_" & strBaseFILE & "_" & strShareFolderFile)
             ' False overwrites an existing file from an earlier run.
             srtWrite = New StreamWriter(strShareSave, False, System.Text.Encoding.GetEncoding("Shift-JIS"))
             If dicShared.Count = 0 Then
@@ -66,7 +66,7 @@ Module basNetShareCSV
             ' file.
             srtWrite.Close()
 
-            strShareSave = basFile.pAdd_PathFileNet(strAppPath, basComm.pGetComputerName() & "_" & strBaseFILE & "_" & strAccessRules1)
+            strShareSave = basFile.pAdd_PathFileNet(strAppPath, basComm.pGetComputerName() & "_" & strBaseFILE & "_" & strAccessRulesFile)
             srtWrite = New StreamWriter(strShareSave, False, System.Text.Encoding.GetEncoding("Shift-JIS"))
             strLine = "ShareName"
             strLine = strLine & vbTab & "Folder"
